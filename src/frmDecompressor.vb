@@ -57,18 +57,18 @@ Public Class frmDecompressor
                     Else
                         ShowMess("Bị lỗi khi update chuong trình. Xin hãy tắt hết các phiên bản đang chạy (nếu có). Sau đó mở lại chương trình 1 lần nữa")
                     End If
-                ' Restore mode takes the backup file first and the executable path second, the
-                ' reverse of update mode's last two arguments.
+                ' Restore mode takes the executable path first and the backup file second, in the
+                ' order of update mode's last two arguments.
                 Case 2
                     'restore mode
 
                     'file path | filename 
-                    ExecMainFilePath = My.Application.CommandLineArgs(1)
+                    ExecMainFilePath = My.Application.CommandLineArgs(0)
                     ' ExecMainFilePath must be assigned before this call because KillProcess
                     ' matches against it.
                     KillProcess()
 
-                    Dim BackupFileFullPath As String = My.Application.CommandLineArgs(0)
+                    Dim BackupFileFullPath As String = My.Application.CommandLineArgs(1)
                     If ExtractAsm(BackupFileFullPath) Then
                         MsgBox("Đã hoàn thành restore bản backup vào thư mục: " & Path.GetDirectoryName(ExecMainFilePath))
                         End
