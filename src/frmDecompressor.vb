@@ -83,8 +83,9 @@ Public Class frmDecompressor
             ShowMess("Xin hãy chờ trong 10 giây để chương trình update tự động tắt")
         End Try
         Application.DoEvents()
-        ' This blocks the window for 10 seconds so the log stays readable.
+        ' This blocks the window for 10 seconds so the log stays readable, then the updater exits.
         Thread.Sleep(10000)
+        End
     End Sub
 
     Private Sub KillProcess()
@@ -95,6 +96,8 @@ Public Class frmDecompressor
                 ' under Option Compare Text.
                 If p.MainModule.FileName = ExecMainFilePath Then
                     p.Kill()
+                    ' Kill only starts the end; the files stay locked until the process has exited.
+                    p.WaitForExit()
                     ShowMess("Đã tắt 1 phiên bản đang chạy.")
                     Application.DoEvents()
                     GC.Collect()
