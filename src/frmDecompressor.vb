@@ -170,11 +170,12 @@ Public Class frmDecompressor
         Try
             ' Files are written under the current directory, not the folder of ExecMainFilePath.
             Dim oFolder As String = Environment.CurrentDirectory
+            Dim allExtracted As Boolean = True
             Using s As ZipInputStream = New ZipInputStream(File.OpenRead(compressedFile))
                 Dim theEntry As ZipEntry = s.GetNextEntry()
                 While Not (theEntry Is Nothing)
-                    ' A failed entry is logged and skipped, and the result is still True. Only
-                    ' errors opening or walking the archive return False.
+                    ' A failed entry is logged and skipped, and the result is then False, as it is
+                    ' for errors opening or walking the archive.
                     Try
                         If Not String.IsNullOrEmpty(theEntry.Name) Then
                             Dim targetPath As String = GetEntryTargetPath(oFolder, theEntry.Name)
@@ -184,11 +185,14 @@ Public Class frmDecompressor
                                 End If
                             Else
                                 Dim size As Integer
+                                ' Zips often hold files in subfolders with no entry for the folder.
+                                Directory.CreateDirectory(Path.GetDirectoryName(targetPath))
                                 Using streamWriter As FileStream = File.Create(targetPath, &H4000)
                                     size = CInt(theEntry.Size)
-                                    ' The buffer holds Size + 1 bytes. The loop reads until the
-                                    ' entry stream returns 0.
-                                    Dim data(size) As Byte
+                                    ' The buffer holds Size + 1 bytes, or 16 KB where the size is
+                                    ' written after the data and reads as -1. The loop reads until
+                                    ' the entry stream returns 0.
+                                    Dim data(If(size < 0, &H4000, size)) As Byte
                                     Do
                                         size = s.Read(data, 0, data.Length)
                                         If size > 0 Then
@@ -202,12 +206,13 @@ Public Class frmDecompressor
                         End If
                     Catch
                         ShowMess("File: " & theEntry.Name & " bị lỗi không truy xuất được khi thực hiện update")
+                        allExtracted = False
                     End Try
 
                     theEntry = s.GetNextEntry()
                 End While
             End Using
-            Return True
+            Return allExtracted
         Catch ex As Exception
             ShowMess(ex.Message)
         End Try

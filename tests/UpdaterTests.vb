@@ -29,13 +29,13 @@ Public Class UpdaterTests
     Public Sub UpdateBacksUpExtractsDeletesUpdateFilesAndStartsMainProgram()
         Dim mainProgram = MarkingScript()
         Dim update = Path.Combine(app, "update.upv")
-        MakeZip(update, "a.txt", "new", "sub/c.txt", "new c", "../outside.txt", "outside")
+        MakeZip(New StreamedFile(update), "a.txt", "new", "sub/c.txt", "new c", "lib/d.txt", "new d")
 
         RunToExit(StartUpdater("1.0", update, mainProgram))
 
         Assert.Equal("new", Read("a.txt"))
         Assert.Equal("new c", Read("sub/c.txt"))
-        Assert.False(File.Exists(Path.Combine(root, "outside.txt")))
+        Assert.Equal("new d", Read("lib/d.txt"))
         Assert.False(File.Exists(update))
         Using backup = ZipFile.OpenRead(Path.Combine(app, "Bakup", "1.0.asmbak"))
             Dim names = backup.Entries.Select(Function(entry) entry.FullName).ToList()
@@ -72,14 +72,36 @@ Public Class UpdaterTests
     End Sub
 
     <Fact>
+    Public Sub UpdateWithEntriesThatCannotBeWrittenKeepsUpdateFileAndDoesNotStartMainProgram()
+        Dim mainProgram = MarkingScript()
+        ' A program file in use, and an entry outside the folder.
+        Dim helper = Path.Combine(app, "helper")
+        File.Copy("/bin/sleep", helper)
+        Dim update = Path.Combine(app, "update.upv")
+        MakeZip(File.Create(update), "helper", "new", "../outside.txt", "outside")
+
+        Using running = Process.Start(helper, "60")
+            Try
+                RunToExit(StartUpdater("1.0", update, mainProgram))
+            Finally
+                running.Kill()
+            End Try
+        End Using
+
+        Assert.False(File.Exists(Path.Combine(root, "outside.txt")))
+        Assert.True(File.Exists(update))
+        Assert.False(File.Exists(mainProgram & ".mark"))
+    End Sub
+
+    <Fact>
     Public Sub RestoreEndsMainProgramAndExtractsBackup()
         ' KillProcess matches a process's main module, so the main program is a native one.
         Dim mainProgram = Path.Combine(app, "main")
         File.Copy("/bin/sleep", mainProgram)
         Dim backup = Path.Combine(root, "1.0.asmbak")
-        MakeZip(backup, "a.txt", "old", "sub/b.txt", "old sub")
+        MakeZip(File.Create(backup), "a.txt", "old", "sub/b.txt", "old sub")
         File.WriteAllText(Path.Combine(app, "a.txt"), "changed")
-        File.WriteAllText(Path.Combine(app, "sub", "b.txt"), "changed")
+        Directory.Delete(Path.Combine(app, "sub"), True)
 
         Using running = Process.Start(mainProgram, "60"), updater = StartUpdater(mainProgram, backup)
             Assert.True(running.WaitForExit(30000), "running copy not ended")
@@ -128,8 +150,8 @@ Public Class UpdaterTests
     End Function
 
     ' Name and content pairs.
-    Private Shared Sub MakeZip(zipPath As String, ParamArray entries() As String)
-        Using archive = ZipFile.Open(zipPath, ZipArchiveMode.Create)
+    Private Shared Sub MakeZip(zip As Stream, ParamArray entries() As String)
+        Using archive As New ZipArchive(zip, ZipArchiveMode.Create)
             For i = 0 To entries.Length - 1 Step 2
                 Using writer As New StreamWriter(archive.CreateEntry(entries(i)).Open())
                     writer.Write(entries(i + 1))
@@ -137,6 +159,22 @@ Public Class UpdaterTests
             Next
         End Using
     End Sub
+
+    ' A file written as a download streams it, with no seeking back: each zip entry's size comes
+    ' after its data.
+    Private Class StreamedFile
+        Inherits FileStream
+
+        Public Sub New(filePath As String)
+            MyBase.New(filePath, FileMode.Create)
+        End Sub
+
+        Public Overrides ReadOnly Property CanSeek As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+    End Class
 
     Private Function Read(relativePath As String) As String
         Return File.ReadAllText(Path.Combine(app, relativePath))
